@@ -442,6 +442,7 @@ Public Class frmChart
     End Sub
 
     Private Sub picWeek_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles picWeek.Click
-
+        weekMode = Not weekMode
+        MakeForm()
     End Sub
 End Class

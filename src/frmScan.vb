@@ -34,7 +34,7 @@ Public Class frmScan
 
 
         If IO.File.Exists(myDir + "\logo.png") Then
-            picLogo.Image = New Bitmap(myDir + "\logo.png")
+            picLogo.Image = New Bitmap(IO.Path.Combine(myDir, "logo.png"))
 
             ' A logo that fits is centred vertically in the title panel; a taller one is aligned
             ' to the top.
