@@ -11,7 +11,7 @@ Public Class ProtocolTests
 
     Private Function Tip(ByVal manuf As UInt16, ByVal data() As Byte) As String
         Dim d As New modMireza.mireZa With {.Addr = "a1b2c3d4e5f6", .Manuf = manuf, .Power = -4, .Rssi = -61, .Data = data}
-        Return CStr(Call_(New frmScan, "MakeToolTip", d))
+        Return CStr(CallPrivate(New frmScan, "MakeToolTip", d))
     End Function
 
     <Fact>

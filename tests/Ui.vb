@@ -14,7 +14,7 @@ Module Ui
         Return obj.GetType().GetField(name, Hidden).GetValue(obj)
     End Function
 
-    Function Call_(ByVal obj As Object, ByVal name As String, ByVal ParamArray args() As Object) As Object
+    Function CallPrivate(ByVal obj As Object, ByVal name As String, ByVal ParamArray args() As Object) As Object
         Return obj.GetType().GetMethod(name, Hidden).Invoke(obj, args)
     End Function
 
