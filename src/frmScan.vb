@@ -250,17 +250,25 @@ Public Class frmScan
         ' Renaming stays off until mnuName turns it on again.
         lsvDevices.LabelEdit = False
 
+        ' Under Mono the edit box keeps the Return's line feed in the label, and a click elsewhere
+        ' clears the selection before the edit ends: the item comes from e.Item, the name without it.
+        Dim item As ListViewItem = lsvDevices.Items(e.Item)
+        Dim label As String = If(e.Label Is Nothing, Nothing, e.Label.TrimEnd(ControlChars.Lf))
+
         ' Nothing means the label did not change. An empty label is cancelled so the folder keeps
         ' its name.
-        If e.Label Is Nothing Then
+        If label Is Nothing Then
             Exit Sub
-        ElseIf e.Label = "" Then
+        ElseIf label = "" Then
             e.CancelEdit = True
             Exit Sub
-        ElseIf e.Label <> lsvDevices.SelectedItems(0).SubItems(0).Text Then
+        ElseIf label <> item.SubItems(0).Text Then
             ' Directory.Move throws if the new name already exists or is not a valid folder name.
-            IO.Directory.Move(FilePath & "\" & lsvDevices.SelectedItems(0).SubItems(0).Text, FilePath & "\" & e.Label)
+            IO.Directory.Move(FilePath & "\" & item.SubItems(0).Text, FilePath & "\" & label)
         End If
+        ' The item shows the name as it is on disk, not the label with its line feed.
+        e.CancelEdit = True
+        item.Text = label
     End Sub
 
     Private Sub lsvDevices_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles lsvDevices.DoubleClick

@@ -97,14 +97,18 @@ Public Class FolderTests
         Assert.True(frm.cmsFile.Visible)
         frm.mnuName.PerformClick()
 
-        Dim empty As New LabelEditEventArgs(0, "")
+        ' Under Mono a label ended with Return keeps its line feed.
+        Dim empty As New LabelEditEventArgs(0, vbLf)
         Raise(frm.lsvDevices, "AfterLabelEdit", empty)
         Assert.True(empty.CancelEdit)
-        Assert.True(Directory.Exists(Path.Combine(FilePath, "Old")))
+        Assert.Equal({"Old"}, Directory.GetDirectories(FilePath).Select(Function(d) Path.GetFileName(d)))
 
-        Raise(frm.lsvDevices, "AfterLabelEdit", New LabelEditEventArgs(0, "New"))
-        Assert.False(Directory.Exists(Path.Combine(FilePath, "Old")))
+        ' A click on the list's empty area clears the selection before the edit ends.
+        frm.lsvDevices.SelectedItems.Clear()
+        Raise(frm.lsvDevices, "AfterLabelEdit", New LabelEditEventArgs(0, "New" & vbLf))
+        Assert.Equal({"New"}, Directory.GetDirectories(FilePath).Select(Function(d) Path.GetFileName(d)))
         Assert.True(File.Exists(Path.Combine(FilePath, "New", "2026_12_15.csv")))
+        Assert.Equal({"New"}, ItemTexts(frm))
         frm.Close()
     End Sub
 
