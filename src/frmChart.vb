@@ -44,7 +44,7 @@ Public Class frmChart
         nightMode = My.Settings.nightMode
         Files = Directory.GetFiles(FilePath & "\" & DeviceName)
         Array.Sort(Files)
-        ' An empty folder gives -1 here, and Files(-1) in MakeChart then throws.
+        ' An empty folder gives -1 here; MakeChart then draws nothing.
         fileIndex = Files.Length - 1
         Me.Text = DeviceName
         MakeForm()
@@ -118,6 +118,7 @@ Public Class frmChart
 
     Private Sub MakeChart()
         Dim d1, d2 As Date
+        If fileIndex < 0 Then Exit Sub
         d1 = getDate(Files(fileIndex))
         If nightMode Then
             ' Order matters: mode 2 clears both tables and loads this file's morning into slots
@@ -321,6 +322,11 @@ Public Class frmChart
             End If
             myGraphic.DrawLine(accPen, X + Xo, bmpCursor.Height - Yo - 2, X + Xo, bmpCursor.Height - z - Yo - 2)
         Next
+        myGraphic.Dispose()
+        accPen.Dispose()
+        posPen.Dispose()
+        stopPen.Dispose()
+        If pic.Image IsNot Nothing Then pic.Image.Dispose()
         pic.SizeMode = PictureBoxSizeMode.AutoSize
         pic.Image = bmpCursor
     End Sub
@@ -343,7 +349,7 @@ Public Class frmChart
             End If
             myGraphic.DrawLine(accPen, X + Xo, bmpCursor.Height - Yo - 2, X + Xo, bmpCursor.Height - z - Yo - 2)
             ' The bar is drawn at the first moving minute after a still one. It runs from xStop,
-            ' the last minute with a stored position, and the status is then cleared.
+            ' the first minute of the still run, and the status is then cleared.
             If vertStatus > 0 And CULng(z) > 0 And nightMode Then
                 If vertStatus = 5 Then
                     myGraphic.DrawLine(stopPen, Xo + xStop, bmpCursor.Height - Yo - (vertStatus * 30) - 60, Xo + X, bmpCursor.Height - Yo - (vertStatus * 30) - 60)
@@ -353,10 +359,15 @@ Public Class frmChart
                 vertStatus = 0
             End If
             If PosTab(X) <> 0 Then
+                If vertStatus = 0 Then xStop = X
                 vertStatus = PosTab(X)
-                xStop = X
             End If
         Next
+        myGraphic.Dispose()
+        accPen.Dispose()
+        posPen.Dispose()
+        stopPen.Dispose()
+        If pic.Image IsNot Nothing Then pic.Image.Dispose()
         pic.SizeMode = PictureBoxSizeMode.AutoSize
         pic.Image = bmpCursor
     End Sub
@@ -418,8 +429,8 @@ Public Class frmChart
     End Sub
 
     Private Sub picBack_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles picBack.Click
-        ' fileIndex stays within 0 to Files.Length - 1.
-        If fileIndex = 0 Then Exit Sub
+        ' fileIndex stays within 0 to Files.Length - 1, or -1 when the folder is empty.
+        If fileIndex <= 0 Then Exit Sub
         fileIndex -= 1
         readData(Files(fileIndex), 0)
         Dim fDate = getDate(Files(fileIndex))

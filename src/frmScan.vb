@@ -263,8 +263,14 @@ Public Class frmScan
             e.CancelEdit = True
             Exit Sub
         ElseIf label <> item.SubItems(0).Text Then
-            ' Directory.Move throws if the new name already exists or is not a valid folder name.
-            IO.Directory.Move(FilePath & "\" & item.SubItems(0).Text, FilePath & "\" & label)
+            ' Directory.Move throws if the new name already exists or is not a valid folder name;
+            ' the edit is then cancelled and the folder keeps its name.
+            Try
+                IO.Directory.Move(FilePath & "\" & item.SubItems(0).Text, FilePath & "\" & label)
+            Catch ex As Exception
+                e.CancelEdit = True
+                Exit Sub
+            End Try
         End If
         ' The item shows the name as it is on disk, not the label with its line feed.
         e.CancelEdit = True
@@ -386,7 +392,7 @@ Public Class frmScan
 
     Private Sub mnuDelete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuDelete.Click
 
-        If MsgBox("Czy usunąć folder" & lsvDevices.SelectedItems(0).SubItems(0).Text, MsgBoxStyle.Critical Or MsgBoxStyle.Question Or MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
+        If MsgBox("Czy usunąć folder" & lsvDevices.SelectedItems(0).SubItems(0).Text, MsgBoxStyle.Question Or MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
             ' The delete is recursive, so the folder's files go with it.
             System.IO.Directory.Delete(FilePath & "\" & lsvDevices.SelectedItems(0).SubItems(0).Text, True)
             lsvDevices.Items.Remove(lsvDevices.SelectedItems(0))

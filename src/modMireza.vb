@@ -158,13 +158,13 @@ Module modMireza
             Return False
         End If
 
-        If Command("reset") = 0 Then Return False
+        If Command("reset") <> -1 Then Return False
 
-        If Command("rln") = 0 Then Return False
+        If Command("rln") <> -1 Then Return False
 
         MyName = ReturnString
 
-        If Command("rba") = 0 Then Return False
+        If Command("rba") <> -1 Then Return False
         MyAddr = ReturnString.Substring(5)
 
         Return True 'OK
@@ -583,7 +583,7 @@ Module modMireza
         End If
 
 
-        If f.Substring(0, 6) = "usb on" Then
+        If f.StartsWith("usb on") Then
             Result = 1
             Exit Sub
         End If
@@ -779,6 +779,7 @@ Module modMireza
             keystr &= Chr(0)
         Loop
         key = encoding.GetBytes(keystr)
+        ReDim Preserve key(15)
         myRijndael.Mode = System.Security.Cryptography.CipherMode.ECB
         encryptor = myRijndael.CreateEncryptor(key, iv)
         encryptor.TransformBlock(data, 0, 16, output, 0)
@@ -1352,7 +1353,7 @@ ErrorConnect:
         '--------------------------------------------------------
         '---------------Czytanie rejestr-------------------------------
         cmd = {&H3, &H1, &H6, &H0, EN_Crc * 8, &H0}
-        If WriteAck(h_control, cmd) = 0 Then
+        If WriteAck(h_control, cmd) <> 1 Then
             Return False
         End If
 
@@ -1379,7 +1380,7 @@ ErrorConnect:
                 If CharacteristicValue(30) <> img(crcFW + 30) Then Return False
                 If CharacteristicValue(31) <> img(crcFW + 31) Then Return False
                 '------------------------------------------------------------------
-                If ((CharacteristicValue(28) And Not (img(crcFW + 28) = img(crcFW + 28))) Or (CharacteristicValue(29) And Not (img(crcFW + 29) = img(crcFW + 29)))) <> 0 Then Return False
+                If ((CharacteristicValue(28) And Not img(crcFW + 28)) Or (CharacteristicValue(29) And Not img(crcFW + 29))) <> 0 Then Return False
                 Array.Copy(CharacteristicValue, 0, img, crcFW, CharacteristicValue.Length)
                 '-----------------Konwertuję Check Sum kontrolującą dla wszystkiego Firmware's plik------
                 img(AddrCrcReg + 6) = cs_key(0)
@@ -1391,7 +1392,7 @@ ErrorConnect:
 
             End If
         Next
-        Return True
+        Return False
 
     End Function
 
@@ -1792,7 +1793,7 @@ ErrorConnect:
         i = 65536 - DataLen
 
         Do While i < 65536
-            If ((Data(i) And &HF0) = &HA0) And (Data(6) = 0) Then
+            If ((Data(i) And &HF0) = &HA0) And (Data(i + 5) = 0) Then
                 'Pierwszy wpis w archiwum; More = 0
                 Exit Do
             Else
@@ -1898,8 +1899,8 @@ ErrorConnect:
                         Accelerometer = (Accelerometer << 8)
                         Accelerometer = (Accelerometer Or Bufor(1))
                         relayState = Bufor(6)
-                        relayState = (Accelerometer << 8)
-                        relayState = (Accelerometer Or Bufor(1))
+                        relayState = (relayState << 8)
+                        relayState = (relayState Or Bufor(1))
                         DataStream.WriteLine(SampleTime.ToString("HH:mm:ss") & ";" & 2.ToString & ";" & Int(Math.Sqrt(Accelerometer)).ToString & _
                                              ";" & Bufor(4).ToString & ";" & Bufor(5).ToString & ";" & Bufor(6).ToString)
                         SampleTime = SampleTime.AddMinutes(1)

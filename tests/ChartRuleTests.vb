@@ -48,4 +48,21 @@ Public Class ChartRuleTests
         Assert.Equal(40L, acc.Sum(Function(a) CLng(a)))
         chart.Close()
     End Sub
+
+    <Fact>
+    Sub FullWidthNightBarCoversWholeStillRun()
+        NewFilePath("Sensor")
+        WriteCsv("Sensor", "2026_12_14", Enumerable.Range(0, 30).Select(Function(m) "14:" & m.ToString("00") & ":00;2;0;0;5;0").Concat({"14:30:00;2;50;0;0;0"}).ToArray())
+        WriteCsv("Sensor", "2026_12_15", "06:00:00;2;10;0;0;0")
+        Dim chart As frmChart = Open(True)
+        CallPrivate(chart, "paintChart1", chart.picChart1)
+
+        ' Status 1 is drawn 30 + 60 px above the bottom margin from the first still minute on; the
+        ' move's own activity line covers its last pixel.
+        Dim bmp As Bitmap = CType(chart.picChart1.Image, Bitmap)
+        Dim row As Integer = bmp.Height - 30 - 90
+        Dim bar() As Integer = Enumerable.Range(0, bmp.Width).Where(Function(x) bmp.GetPixel(x, row).ToArgb() = Color.FromArgb(27, 198, 180).ToArgb()).ToArray()
+        Assert.Equal(Enumerable.Range(36 + 120, 30), bar)
+        chart.Close()
+    End Sub
 End Class

@@ -69,11 +69,11 @@ Public Class DeviceTests
 
     <Fact>
     Sub ReadWritesOneCsvFilePerDayAndEmptiesDevice()
-        Devices({"0000000000B1;Point;B200;;0;-60;secret;mem.txt"}, Memory)
+        Devices({"0000000000B1;Point;B200;;0;-60;hasło;mem.txt"}, Memory)
         Dim dir As String = NewFilePath()
         Dim frm As frmScan = Scan()
 
-        Assert.Equal({GetStringMsg("success")}, Read(frm, "Point", "secret"))
+        Assert.Equal({GetStringMsg("success")}, Read(frm, "Point", "hasło"))
         Assert.Equal({"23:58:00;2;100;16;5;0", "23:59:00;2;0;16;5;0"}, File.ReadAllLines(Path.Combine(dir, "Point", "2026_12_14.csv")))
         Assert.Equal({"00:00:00;2;50;16;5;0"}, File.ReadAllLines(Path.Combine(dir, "Point", "2026_12_15.csv")))
         Assert.Equal({"Point", "Point"}, ItemTexts(frm))
@@ -82,7 +82,7 @@ Public Class DeviceTests
         Assert.Equal("Point", OpenChart().Text)
         OpenChart().Close()
 
-        Assert.Equal({GetStringMsg("success")}, Read(frm, "Point", "secret"))
+        Assert.Equal({GetStringMsg("success")}, Read(frm, "Point", "hasło"))
         Assert.Equal(2, File.ReadAllLines(Path.Combine(dir, "Point", "2026_12_14.csv")).Length)
         frm.Close()
     End Sub

@@ -34,6 +34,14 @@ Public Class FolderTests
         Assert.Equal("15-12-2026", chart.lblDate1.Text)
         Assert.Equal(New Date(2026, 12, 15).ToString("dddd"), chart.lblDay1.Text)
         chart.Close()
+
+        ' A folder emptied after it was listed opens a blank chart.
+        Array.ForEach(Directory.GetFiles(Path.Combine(FilePath, "Sensor")), AddressOf File.Delete)
+        Raise(frm.lsvDevices, "DoubleClick")
+        chart = OpenChart()
+        Raise(chart.picBack, "Click")
+        Assert.Equal("Sensor", chart.Text)
+        chart.Close()
         frm.Close()
     End Sub
 
@@ -107,6 +115,14 @@ Public Class FolderTests
         frm.lsvDevices.SelectedItems.Clear()
         Raise(frm.lsvDevices, "AfterLabelEdit", New LabelEditEventArgs(0, "New" & vbLf))
         Assert.Equal({"New"}, Directory.GetDirectories(FilePath).Select(Function(d) Path.GetFileName(d)))
+        Assert.True(File.Exists(Path.Combine(FilePath, "New", "2026_12_15.csv")))
+        Assert.Equal({"New"}, ItemTexts(frm))
+
+        ' A name that is already taken cancels the edit.
+        Directory.CreateDirectory(Path.Combine(FilePath, "Taken"))
+        Dim taken As New LabelEditEventArgs(0, "Taken" & vbLf)
+        Raise(frm.lsvDevices, "AfterLabelEdit", taken)
+        Assert.True(taken.CancelEdit)
         Assert.True(File.Exists(Path.Combine(FilePath, "New", "2026_12_15.csv")))
         Assert.Equal({"New"}, ItemTexts(frm))
         frm.Close()

@@ -49,6 +49,12 @@ Public Class ProtocolTests
         Assert.Equal(100.0, GetHumidity({&HFF, &HFF}, 0), 2)
     End Sub
 
+    <Fact>
+    Sub ShortToolLinesAreSkipped()
+        Dim line As DataReceivedEventArgs = CType(Activator.CreateInstance(GetType(DataReceivedEventArgs), Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance, Nothing, {"ok"}, Nothing), DataReceivedEventArgs)
+        modMireza.InterProcOutputHandler(Nothing, line)
+    End Sub
+
     Private Function Time(ByVal d As Date, ByVal byte5 As Byte) As Byte()
         Dim s() As Byte = BitConverter.GetBytes(CUInt((d - New Date(1970, 1, 1)).TotalSeconds))
         Return {&HA0, s(0), s(1), s(2), s(3), byte5, 0, 0}
@@ -78,5 +84,24 @@ Public Class ProtocolTests
         Assert.Equal({"00:00:00;1;" & (22.112).ToString("#0.000") & ";" & (45.0).ToString("#0.00"),
                       "00:00:00;5;Kitchen;-1;5",
                       "00:00:00;5;00:11:22:33:44:66;1;2"}, File.ReadAllLines(Path.Combine(dir, "2026_12_15.csv")))
+    End Sub
+
+    <Fact>
+    Sub SaveCsvFileStartsAtRecordWithoutMoreAndTakesLargeImpulses()
+        Dim records()() As Byte = {
+            Time(New Date(2026, 12, 13, 10, 0, 0), 1),
+            New Byte() {&H50, &HE8, &H3, 0, 0, &H34, &H21, 7},
+            Time(New Date(2026, 12, 14, 10, 0, 0), 0),
+            New Byte() {&H60, 0, 0, &H90, 1, 2, 3, 0}}
+        Dim data(65535) As Byte
+        For i As Integer = 0 To records.Length - 1
+            records(i).CopyTo(data, 65536 - 8 * records.Length + 8 * i)
+        Next
+        Dim dir As String = NewFilePath()
+
+        SaveCsvFile(dir, data, CUInt(8 * records.Length), &H8300)
+
+        Assert.Equal({"2026_12_14.csv"}, Directory.GetFiles(dir).Select(Function(f) Path.GetFileName(f)))
+        Assert.Equal({"10:00:00;2;3072;1;2;3"}, File.ReadAllLines(Path.Combine(dir, "2026_12_14.csv")))
     End Sub
 End Class
