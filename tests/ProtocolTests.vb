@@ -60,6 +60,17 @@ Public Class ProtocolTests
         Return {&HA0, s(0), s(1), s(2), s(3), byte5, 0, 0}
     End Function
 
+    ''' <summary>Saves the records as the newest end of the memory into a new folder, which it returns.</summary>
+    Private Function Save(ByVal records()() As Byte, ByVal manuf As UInt16) As String
+        Dim data(65535) As Byte
+        For i As Integer = 0 To records.Length - 1
+            records(i).CopyTo(data, 65536 - 8 * records.Length + 8 * i)
+        Next
+        Dim dir As String = NewFilePath()
+        SaveCsvFile(dir, data, CUInt(8 * records.Length), manuf)
+        Return dir
+    End Function
+
     <Fact>
     Sub SaveCsvFileWritesOneFilePerDay()
         Dim records()() As Byte = {
@@ -70,15 +81,10 @@ Public Class ProtocolTests
             New Byte() {&HB0, &HFF, &HFF, &H1E, &H19, 1, &HFF, &HFF},
             New Byte() {&H80, &H11, &H22, &H33, &H44, &H55, &HFF, 5},
             New Byte() {&H80, &H11, &H22, &H33, &H44, &H66, 1, 2}}
-        Dim data(65535) As Byte
-        For i As Integer = 0 To records.Length - 1
-            records(i).CopyTo(data, 65536 - 8 * records.Length + 8 * i)
-        Next
-        Dim dir As String = NewFilePath()
         modMireza.Names.Clear()
         modMireza.Names.Add("00:11:22:33:44:55", "Kitchen")
 
-        SaveCsvFile(dir, data, CUInt(8 * records.Length), &H9300)
+        Dim dir As String = Save(records, &H9300)
 
         Assert.Equal({"23:59:00;2;1000;308;7;2"}, File.ReadAllLines(Path.Combine(dir, "2026_12_14.csv")))
         Assert.Equal({"00:00:00;1;" & (22.112).ToString("#0.000") & ";" & (45.0).ToString("#0.00"),
@@ -93,13 +99,8 @@ Public Class ProtocolTests
             New Byte() {&H50, &HE8, &H3, 0, 0, &H34, &H21, 7},
             Time(New Date(2026, 12, 14, 10, 0, 0), 0),
             New Byte() {&H60, 0, 0, &H90, 1, 2, 3, 0}}
-        Dim data(65535) As Byte
-        For i As Integer = 0 To records.Length - 1
-            records(i).CopyTo(data, 65536 - 8 * records.Length + 8 * i)
-        Next
-        Dim dir As String = NewFilePath()
 
-        SaveCsvFile(dir, data, CUInt(8 * records.Length), &H8300)
+        Dim dir As String = Save(records, &H8300)
 
         Assert.Equal({"2026_12_14.csv"}, Directory.GetFiles(dir).Select(Function(f) Path.GetFileName(f)))
         Assert.Equal({"10:00:00;2;3072;1;2;3"}, File.ReadAllLines(Path.Combine(dir, "2026_12_14.csv")))
