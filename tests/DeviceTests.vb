@@ -103,6 +103,8 @@ Public Class DeviceTests
     Sub ClosingAfterScanQuitsBtcli()
         Devices({"0000000000D1;Sensor;9300;;0;-60;;"})
         NewFilePath()
+        ' An earlier test's btcli may still be ending after its quit.
+        WaitUntil(Function() BtcliCount() = 0, 3000)
         Dim before As Integer = BtcliCount()
         Dim frm As frmScan = Scan()
         Assert.Equal(before + 1, BtcliCount())
