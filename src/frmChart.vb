@@ -167,7 +167,7 @@ Public Class frmChart
                 Try
                     ' Only records with type 2 and six fields are used: time;type;activity;X;Y;Z.
                     ' Any parse failure throws into the empty Catch, so that line is skipped.
-                    If result(1) = 2 And result.Length = 6 Then
+                    If result(1) = RECORD_ACC And result.Length = 6 Then
                         Dim date1 As Date = Date.Parse(result(0))
                         Dim Acc As Long = Int64.Parse(result(2))
                         ' This is the minute of the day, 0 to 1439. For example, 13:45 gives 45 +

@@ -177,7 +177,7 @@ Public Class frmScan
         ' The high byte selects the sensor type: &H93 has temperature, humidity and XYZ, while
         ' &H92 and &H91 have temperature and XYZ.
         man = CUShort(device.Manuf And &HFF00)
-        If man = &H9300 Then
+        If man = DEVICE_ALARM_SENSOR_3 Then
             mac = mac & vbNewLine & "Temp: " & GetTemperature(device.Data, 6, man).ToString("#0.00") & "°C"
             mac = mac & vbNewLine & "Humidity: " & GetHumidity(device.Data, 8).ToString("#0.00") & "%"
 
@@ -201,7 +201,7 @@ Public Class frmScan
                 mac = mac & "," & num.ToString & "]"
             End If
 
-        ElseIf man = &H9200 Then
+        ElseIf man = DEVICE_ALARM_SENSOR_2 Then
             mac = mac & vbNewLine & "Temp: " & GetTemperature(device.Data, 6, man).ToString("#0.00") & "°C"
 
             dat = BitConverter.ToUInt16(device.Data, 4)
@@ -221,7 +221,7 @@ Public Class frmScan
                 mac = mac & "," & num.ToString & "]"
             End If
 
-        ElseIf man = &H9100 Then
+        ElseIf man = DEVICE_ALARM_SENSOR_1 Then
             mac = mac & vbNewLine & "Temp: " & GetTemperature(device.Data, 6, man).ToString("#0.00") & "°C"
 
             dat = BitConverter.ToUInt16(device.Data, 4)
@@ -300,7 +300,7 @@ Public Class frmScan
         DevicePswd = txtAdvPswd.Text
 
         ' check if advertising is needed
-        If ((CurrDevice.Manuf And &HFF00) = &HB200) Or ((CurrDevice.Manuf And &HFF00) = &HA200) Or ((CurrDevice.Manuf And &HFF00) = &HB300) Then
+        If ((CurrDevice.Manuf And &HFF00) = DEVICE_CONTROL_POINT) Or ((CurrDevice.Manuf And &HFF00) = DEVICE_SCANNER) Or ((CurrDevice.Manuf And &HFF00) = DEVICE_CARE_RELAY) Then
             advertising = True
         End If
 

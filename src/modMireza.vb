@@ -1848,29 +1848,29 @@ ErrorConnect:
                         Select Case Bufor(5)
                             Case 130
                                 'R_B = True
-                                DataStream.WriteLine(CurrentRecord.ToString("HH:mm:ss") & ";" & 6.ToString & ";1;" & GetTemperature(Bufor, 6, manuf).ToString("#0.000"))
+                                DataStream.WriteLine(CurrentRecord.ToString("HH:mm:ss") & ";" & RECORD_TEMP_ALARM.ToString & ";1;" & GetTemperature(Bufor, 6, manuf).ToString("#0.000"))
                             Case 131
                                 'R_B = False
-                                DataStream.WriteLine(CurrentRecord.ToString("HH:mm:ss") & ";" & 6.ToString & ";0;" & GetTemperature(Bufor, 6, manuf).ToString("#0.000"))
+                                DataStream.WriteLine(CurrentRecord.ToString("HH:mm:ss") & ";" & RECORD_TEMP_ALARM.ToString & ";0;" & GetTemperature(Bufor, 6, manuf).ToString("#0.000"))
                             Case 132
                                 'M_B = True
-                                DataStream.WriteLine(CurrentRecord.ToString("HH:mm:ss") & ";" & 7.ToString & ";1;" & GetHumidity(Bufor, 6).ToString("#0.00"))
+                                DataStream.WriteLine(CurrentRecord.ToString("HH:mm:ss") & ";" & RECORD_HUM_ALARM.ToString & ";1;" & GetHumidity(Bufor, 6).ToString("#0.00"))
                             Case 133
                                 'M_B = False
-                                DataStream.WriteLine(CurrentRecord.ToString("HH:mm:ss") & ";" & 7.ToString & ";0;" & GetHumidity(Bufor, 6).ToString("#0.00"))
+                                DataStream.WriteLine(CurrentRecord.ToString("HH:mm:ss") & ";" & RECORD_HUM_ALARM.ToString & ";0;" & GetHumidity(Bufor, 6).ToString("#0.00"))
                             Case 136
                                 'M
-                                DataStream.WriteLine(CurrentRecord.ToString("HH:mm:ss") & ";" & 8.ToString & ";1;" & BitConverter.ToUInt16(Bufor, 6).ToString)
+                                DataStream.WriteLine(CurrentRecord.ToString("HH:mm:ss") & ";" & RECORD_MOT_ALARM.ToString & ";1;" & BitConverter.ToUInt16(Bufor, 6).ToString)
                             Case 137
                                 'M
-                                DataStream.WriteLine(CurrentRecord.ToString("HH:mm:ss") & ";" & 8.ToString & ";0;" & BitConverter.ToUInt16(Bufor, 6).ToString)
+                                DataStream.WriteLine(CurrentRecord.ToString("HH:mm:ss") & ";" & RECORD_MOT_ALARM.ToString & ";0;" & BitConverter.ToUInt16(Bufor, 6).ToString)
                         End Select
                     End If
 
                     'Alarmy
                     If (Bufor(5) And &HFE) = &H90 Then
 
-                        DataStream.WriteLine(CurrentRecord.ToString("HH:mm:ss") & ";" & 4.ToString & ";" & (Bufor(5) And &H1))
+                        DataStream.WriteLine(CurrentRecord.ToString("HH:mm:ss") & ";" & RECORD_RELAY.ToString & ";" & (Bufor(5) And &H1))
 
                     End If
 
@@ -1885,7 +1885,7 @@ ErrorConnect:
                     Accelerometer = (Accelerometer Or Bufor(1))
                     hour = Bufor(6) And &HF
                     hour = (hour << 8) Or Bufor(5)
-                    DataStream.WriteLine(SampleTime.ToString("HH:mm:ss") & ";" & 2.ToString & ";" & Accelerometer.ToString & _
+                    DataStream.WriteLine(SampleTime.ToString("HH:mm:ss") & ";" & RECORD_ACC.ToString & ";" & Accelerometer.ToString & _
                                          ";" & hour.ToString & ";" & Bufor(7) & ";" & (Bufor(6) >> 4).ToString)
                     SampleTime = SampleTime.AddMinutes(1)
 
@@ -1901,13 +1901,13 @@ ErrorConnect:
                         relayState = Bufor(6)
                         relayState = (relayState << 8)
                         relayState = (relayState Or Bufor(1))
-                        DataStream.WriteLine(SampleTime.ToString("HH:mm:ss") & ";" & 2.ToString & ";" & Int(Math.Sqrt(Accelerometer)).ToString & _
+                        DataStream.WriteLine(SampleTime.ToString("HH:mm:ss") & ";" & RECORD_ACC.ToString & ";" & Int(Math.Sqrt(Accelerometer)).ToString & _
                                              ";" & Bufor(4).ToString & ";" & Bufor(5).ToString & ";" & Bufor(6).ToString)
                         SampleTime = SampleTime.AddMinutes(1)
                     Else
                         If (Bufor(0) And &HF) = 1 Then
                             'Pozycja
-                            DataStream.WriteLine(SampleTime.ToString("HH:mm:ss") & ";" & 3.ToString & ";" & ByteToInt16(Bufor, 1).ToString & _
+                            DataStream.WriteLine(SampleTime.ToString("HH:mm:ss") & ";" & RECORD_POS.ToString & ";" & ByteToInt16(Bufor, 1).ToString & _
                                                  ";" & ByteToInt16(Bufor, 3).ToString & ";" & ByteToInt16(Bufor, 5).ToString)
                         End If
                     End If
@@ -1927,7 +1927,7 @@ ErrorConnect:
                         hour = CInt(Bufor(7))
                     End If
                     If Names.ContainsKey(AddressStr) Then AddressStr = Names(AddressStr)
-                    DataStream.WriteLine(CurrentRecord.ToString("HH:mm:ss") & ";" & 5.ToString & ";" & AddressStr & ";" & relayState.ToString & ";" & hour)
+                    DataStream.WriteLine(CurrentRecord.ToString("HH:mm:ss") & ";" & RECORD_DEVICE.ToString & ";" & AddressStr & ";" & relayState.ToString & ";" & hour)
 
                 Case 9
                     'Relay42
@@ -1944,7 +1944,7 @@ ErrorConnect:
                         hour = CInt(Bufor(7))
                     End If
                     If Names.ContainsKey(AddressStr) Then AddressStr = Names(AddressStr)
-                    DataStream.WriteLine(CurrentRecord.ToString("HH:mm:ss") & ";" & 5.ToString & ";" & AddressStr & ";" & relayState.ToString & ";" & hour)
+                    DataStream.WriteLine(CurrentRecord.ToString("HH:mm:ss") & ";" & RECORD_DEVICE.ToString & ";" & AddressStr & ";" & relayState.ToString & ";" & hour)
 
                 Case &HB
                     'Temp_humid
@@ -1977,7 +1977,7 @@ ErrorConnect:
                                 DataStream = New StreamWriter(Path & "\" & SampleTime.ToString("yyyy_MM_dd") & ".csv", True)
                                 ArchivYet = True
                             End If
-                            DataStream.WriteLine(SampleTime.ToString("HH:mm:ss") & ";" & 1.ToString & ";" & temperature(0).ToString("#0.000") & ";" & humidity(0).ToString("#0.00"))
+                            DataStream.WriteLine(SampleTime.ToString("HH:mm:ss") & ";" & RECORD_TEMP_HUM.ToString & ";" & temperature(0).ToString("#0.000") & ";" & humidity(0).ToString("#0.00"))
                             SampleTime = SampleTime.AddMinutes(1)
                         End If
 
@@ -1989,7 +1989,7 @@ ErrorConnect:
                                 DataStream = New StreamWriter(Path & "\" & SampleTime.ToString("yyyy_MM_dd") & ".csv", True)
                                 ArchivYet = True
                             End If
-                            DataStream.WriteLine(SampleTime.ToString("HH:mm:ss") & ";" & 1.ToString & ";" & temperature(1).ToString("#0.000") & ";" & humidity(1).ToString("#0.00"))
+                            DataStream.WriteLine(SampleTime.ToString("HH:mm:ss") & ";" & RECORD_TEMP_HUM.ToString & ";" & temperature(1).ToString("#0.000") & ";" & humidity(1).ToString("#0.00"))
                             SampleTime = SampleTime.AddMinutes(1)
                         End If
 
@@ -2001,7 +2001,7 @@ ErrorConnect:
                                 DataStream = New StreamWriter(Path & "\" & SampleTime.ToString("yyyy_MM_dd") & ".csv", True)
                                 ArchivYet = True
                             End If
-                            DataStream.WriteLine(SampleTime.ToString("HH:mm:ss") & ";" & 1.ToString & ";" & temperature(2).ToString("#0.000") & ";" & humidity(2).ToString("#0.00"))
+                            DataStream.WriteLine(SampleTime.ToString("HH:mm:ss") & ";" & RECORD_TEMP_HUM.ToString & ";" & temperature(2).ToString("#0.000") & ";" & humidity(2).ToString("#0.00"))
                             SampleTime = SampleTime.AddMinutes(1)
                         End If
 
