@@ -161,8 +161,7 @@ Public Class frmChart
         Do Until EOF(1)
 
             Dim line As String = LineInput(1)
-            Dim result() As String = Nothing
-            result = line.Split(";")
+            Dim result() As String = line.Split(";")
             If result.Length > 2 Then
                 Try
                     ' Only records with type 2 and six fields are used: time;type;activity;X;Y;Z.
@@ -225,8 +224,7 @@ Public Class frmChart
                 End Try
             End If
         Loop
-        Dim fNum() As Integer = {1}
-        FileClose(fNum)
+        FileClose(1)
         ' Dividing by 1440 yields a Double that is rounded back into the UInt64. A sum of 2880
         ' gives 2.
         AccAvg = AccAvg / 1440
@@ -350,7 +348,7 @@ Public Class frmChart
             myGraphic.DrawLine(accPen, X + Xo, bmpCursor.Height - Yo - 2, X + Xo, bmpCursor.Height - z - Yo - 2)
             ' The bar is drawn at the first moving minute after a still one. It runs from xStop,
             ' the first minute of the still run, and the status is then cleared.
-            If vertStatus > 0 And CULng(z) > 0 And nightMode Then
+            If vertStatus > 0 And z > 0 And nightMode Then
                 If vertStatus = 5 Then
                     myGraphic.DrawLine(stopPen, Xo + xStop, bmpCursor.Height - Yo - (vertStatus * 30) - 60, Xo + X, bmpCursor.Height - Yo - (vertStatus * 30) - 60)
                 Else
@@ -433,7 +431,6 @@ Public Class frmChart
         If fileIndex <= 0 Then Exit Sub
         fileIndex -= 1
         readData(Files(fileIndex), 0)
-        Dim fDate = getDate(Files(fileIndex))
         MakeChart()
     End Sub
 
@@ -441,7 +438,6 @@ Public Class frmChart
         If fileIndex = Files.Length - 1 Then Exit Sub
         fileIndex += 1
         readData(Files(fileIndex), 0)
-        Dim fDate = getDate(Files(fileIndex))
         MakeChart()
     End Sub
 

@@ -97,12 +97,12 @@ Public Class frmScan
         If (device.Manuf And &H8000) = &H8000 Then
             If DeviceShow(man) Then
                 If (device.Manuf And &H4) = &H4 Then
-                    iconKey = "deve_" & CStr(Hex$(man)).Substring(0, 2).ToLower
+                    iconKey = "deve_" & Hex$(man).Substring(0, 2).ToLower
                     If Not imlIcons.Images.ContainsKey(iconKey) Then
-                        iconKey = "dev_" & CStr(Hex$(man)).Substring(0, 2).ToLower
+                        iconKey = "dev_" & Hex$(man).Substring(0, 2).ToLower
                     End If
                 Else
-                    iconKey = "dev_" & CStr(Hex$(man)).Substring(0, 2).ToLower
+                    iconKey = "dev_" & Hex$(man).Substring(0, 2).ToLower
                 End If
 
                 If Not imlIcons.Images.ContainsKey(iconKey) Then
@@ -188,15 +188,15 @@ Public Class frmScan
             If (dat And &H8000) Then
                 mac = mac & vbNewLine & "XYZ: [?,?,?]"
             Else
-                num = CUShort((dat >> 10) And &H1F)
+                num = (dat >> 10) And &H1F
                 If (num And &H10) > 0 Then num -= 31
                 mac = mac & vbNewLine & "XYZ: [" & num.ToString
 
-                num = CUShort((dat >> 5) And &H1F)
+                num = (dat >> 5) And &H1F
                 If (num And &H10) > 0 Then num -= 31
                 mac = mac & "," & num.ToString
 
-                num = CUShort(dat And &H1F)
+                num = dat And &H1F
                 If (num And &H10) > 0 Then num -= 31
                 mac = mac & "," & num.ToString & "]"
             End If
@@ -208,15 +208,15 @@ Public Class frmScan
             If (dat And &H8000) Then
                 mac = mac & vbNewLine & "XYZ: [?,?,?]"
             Else
-                num = CUShort((dat >> 10) And &H1F)
+                num = (dat >> 10) And &H1F
                 If (num And &H10) > 0 Then num -= 31
                 mac = mac & vbNewLine & "XYZ: [" & num.ToString
 
-                num = CUShort((dat >> 5) And &H1F)
+                num = (dat >> 5) And &H1F
                 If (num And &H10) > 0 Then num -= 31
                 mac = mac & "," & num.ToString
 
-                num = CUShort(dat And &H1F)
+                num = dat And &H1F
                 If (num And &H10) > 0 Then num -= 31
                 mac = mac & "," & num.ToString & "]"
             End If
@@ -228,15 +228,15 @@ Public Class frmScan
             If (dat And &H8000) Then
                 mac = mac & vbNewLine & "XYZ: [?,?,?]"
             Else
-                num = CUShort((dat >> 10) And &H1F)
+                num = (dat >> 10) And &H1F
                 If (num And &H10) > 0 Then num -= 31
                 mac = mac & vbNewLine & "XYZ: [" & num.ToString
 
-                num = CUShort((dat >> 5) And &H1F)
+                num = (dat >> 5) And &H1F
                 If (num And &H10) > 0 Then num -= 31
                 mac = mac & "," & num.ToString
 
-                num = CUShort(dat And &H1F)
+                num = dat And &H1F
                 If (num And &H10) > 0 Then num -= 31
                 mac = mac & "," & num.ToString & "]"
             End If

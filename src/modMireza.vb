@@ -1154,7 +1154,6 @@ ErrorConnect:
 
         Dim StrIn As String = ""
         Dim StrIns() As String
-        Dim TmpIn() As Integer
         Dim Index As UInt16
 
         FileOpen(1, name, OpenMode.Input)
@@ -1170,8 +1169,7 @@ ErrorConnect:
             End If
         Loop
 
-        ReDim TmpIn(0) : TmpIn(0) = 1
-        FileClose(TmpIn)
+        FileClose(1)
         Return True
 
     End Function
@@ -1310,11 +1308,11 @@ ErrorConnect:
 
         '-------Sprwawdzam czy firmware jest przeznaczony dla słuchawki----
         For i = 0 To img(3) - 1
-            If ((CBool(img(8 + (8 * i)) = 156)) And (CBool(img(9 + (8 * i)) = 159))) Then
+            If ((img(8 + (8 * i)) = 156) And (img(9 + (8 * i)) = 159)) Then
                 AddrCrcReg = (6 + (8 * i))
                 Exit For
             End If
-            If ((CBool(img(8 + (8 * i)) = 132)) And (CBool(img(9 + (8 * i)) = 159))) Then
+            If ((img(8 + (8 * i)) = 132) And (img(9 + (8 * i)) = 159)) Then
                 AddrCrcReg = (6 + (8 * i))
                 Exit For
             End If
@@ -1362,7 +1360,7 @@ ErrorConnect:
         End If
 
         For i = 0 To EN_Crc - 1
-            If ((CBool(CharacteristicValue(2 + (8 * i)) = 156)) And (CBool(CharacteristicValue(3 + (8 * i)) = 159)) Or (CBool(CharacteristicValue(2 + (8 * i)) = 132)) And (CBool(CharacteristicValue(3 + (8 * i)) = 159))) Then
+            If ((CharacteristicValue(2 + (8 * i)) = 156) And (CharacteristicValue(3 + (8 * i)) = 159) Or (CharacteristicValue(2 + (8 * i)) = 132) And (CharacteristicValue(3 + (8 * i)) = 159)) Then
                 AddrKeyReg(0) = CharacteristicValue(4 + (8 * i))
                 AddrKeyReg(1) = CharacteristicValue(5 + (8 * i))
                 AddrImg_tmp(0) = CharacteristicValue(0 + (8 * i))
@@ -1919,12 +1917,12 @@ ErrorConnect:
                     If (Bufor(6) And &H80) Then
                         relayState = Bufor(6) - 256
                     Else
-                        relayState = CInt(Bufor(6))
+                        relayState = Bufor(6)
                     End If
                     If (Bufor(7) And &H80) Then
                         hour = Bufor(7) - 256
                     Else
-                        hour = CInt(Bufor(7))
+                        hour = Bufor(7)
                     End If
                     If Names.ContainsKey(AddressStr) Then AddressStr = Names(AddressStr)
                     DataStream.WriteLine(CurrentRecord.ToString("HH:mm:ss") & ";" & RECORD_DEVICE.ToString & ";" & AddressStr & ";" & relayState.ToString & ";" & hour)
@@ -1936,12 +1934,12 @@ ErrorConnect:
                     If (Bufor(6) And &H80) Then
                         relayState = Bufor(6) - 256
                     Else
-                        relayState = CInt(Bufor(6))
+                        relayState = Bufor(6)
                     End If
                     If (Bufor(7) And &H80) Then
                         hour = Bufor(7) - 256
                     Else
-                        hour = CInt(Bufor(7))
+                        hour = Bufor(7)
                     End If
                     If Names.ContainsKey(AddressStr) Then AddressStr = Names(AddressStr)
                     DataStream.WriteLine(CurrentRecord.ToString("HH:mm:ss") & ";" & RECORD_DEVICE.ToString & ";" & AddressStr & ";" & relayState.ToString & ";" & hour)
