@@ -231,26 +231,26 @@ Public Class frmChart
         Return True
     End Function
     Private Sub paintChart3(ByRef pic As PictureBox)
-        Dim bmpCursor As New Bitmap(pic.Width, pic.Height)
-        Dim myGraphic = Graphics.FromImage(bmpCursor)
+        Dim bmpChart As New Bitmap(pic.Width, pic.Height)
+        Dim myGraphic = Graphics.FromImage(bmpChart)
         Dim p1 As New Pen(colorLine, 1)
         Dim posPen As New Pen(colorLine, 3)
         Dim font As New Font("Arial", 8)
         Dim brush As New SolidBrush(colorText)
         Dim strFormat As New StringFormat()
         Dim h As UInteger = 30
-        Dim rect As New RectangleF(2, bmpCursor.Height - h + 8, 80, 30)
+        Dim rect As New RectangleF(2, bmpChart.Height - h + 8, 80, 30)
         Dim accPen As New Pen(Color.OrangeRed, 1)
-        myGraphic.DrawLine(posPen, 8, bmpCursor.Height - h, pic.Width - 8, bmpCursor.Height - h)
-        myGraphic.DrawLine(p1, 9 + 7, 20, 9 + 7, bmpCursor.Height - h + 8)
-        myGraphic.DrawLine(p1, 489 + 7, 20, 489 + 7, bmpCursor.Height - h + 8)
+        myGraphic.DrawLine(posPen, 8, bmpChart.Height - h, pic.Width - 8, bmpChart.Height - h)
+        myGraphic.DrawLine(p1, 9 + 7, 20, 9 + 7, bmpChart.Height - h + 8)
+        myGraphic.DrawLine(p1, 489 + 7, 20, 489 + 7, bmpChart.Height - h + 8)
 
         For i As Integer = 1 To 7
             ' Ticks 60 px apart mark 3 hours at three minutes per pixel.
-            myGraphic.DrawLine(p1, i * 60 + 7 + 9, bmpCursor.Height - h, i * 60 + 7 + 9, bmpCursor.Height - h + 8)
+            myGraphic.DrawLine(p1, i * 60 + 7 + 9, bmpChart.Height - h, i * 60 + 7 + 9, bmpChart.Height - h + 8)
         Next
         For i As Integer = 1 To 23
-            myGraphic.DrawLine(p1, i * 20 + 7 + 9, bmpCursor.Height - h, i * 20 + 7 + 9, bmpCursor.Height - h + 4)
+            myGraphic.DrawLine(p1, i * 20 + 7 + 9, bmpChart.Height - h, i * 20 + 7 + 9, bmpChart.Height - h + 4)
         Next
         myGraphic.DrawString("00:00", font, brush, rect, strFormat)
         rect.X = 62
@@ -275,14 +275,14 @@ Public Class frmChart
         For X = 2 To 477
             z = ((AccTab(3 * X - 4) + AccTab(3 * X - 3) + AccTab(3 * X - 2) + AccTab(3 * X - 1) + AccTab(3 * X) + AccTab(3 * X + 1) + AccTab(3 * X + 2) + AccTab(3 * X + 3) + AccTab(3 * X + 4)) / 9)
             z = CUInt(z / 3)
-            myGraphic.DrawLine(accPen, X + 7 + 9, bmpCursor.Height - h - 2, X + 7 + 9, bmpCursor.Height - z - h - 2)
+            myGraphic.DrawLine(accPen, X + 7 + 9, bmpChart.Height - h - 2, X + 7 + 9, bmpChart.Height - z - h - 2)
         Next
         pic.SizeMode = PictureBoxSizeMode.AutoSize
-        pic.Image = bmpCursor
+        pic.Image = bmpChart
     End Sub
     Private Sub paintChart2(ByRef pic As PictureBox)
-        Dim bmpCursor As New Bitmap(pic.Width, pic.Height)
-        Dim myGraphic = Graphics.FromImage(bmpCursor)
+        Dim bmpChart As New Bitmap(pic.Width, pic.Height)
+        Dim myGraphic = Graphics.FromImage(bmpChart)
         Dim accPen As New Pen(colorAcc, 1)
         Dim posPen As New Pen(colorPos, 3)
         Dim stopPen As New Pen(Color.Red, 3)
@@ -295,15 +295,15 @@ Public Class frmChart
             If nightMode Then
                 z = ((AccTab(2 * X - 1) + AccTab(2 * X)) / 2)
                 If weekMode Then z = CUInt(z / 4)
-                myGraphic.DrawLine(accPen, X + Xo, bmpCursor.Height - Yo - 2, X + Xo, bmpCursor.Height - z - Yo - 2)
+                myGraphic.DrawLine(accPen, X + Xo, bmpChart.Height - Yo - 2, X + Xo, bmpChart.Height - z - Yo - 2)
                 ' While activity is zero and a position is known, a bar runs from xStop to X. Its
                 ' height is status * 30 + 60 px above the bottom margin, so status 1 is 90 px and
                 ' status 5 is 210 px. Status 5 is drawn in red.
                 If z = 0 And vertStatus > 0 And nightMode Then
                     If vertStatus = 5 Then
-                        myGraphic.DrawLine(stopPen, Xo + xStop, bmpCursor.Height - Yo - (vertStatus * 30) - 60, Xo + X, bmpCursor.Height - Yo - (vertStatus * 30) - 60)
+                        myGraphic.DrawLine(stopPen, Xo + xStop, bmpChart.Height - Yo - (vertStatus * 30) - 60, Xo + X, bmpChart.Height - Yo - (vertStatus * 30) - 60)
                     Else
-                        myGraphic.DrawLine(posPen, Xo + xStop, bmpCursor.Height - Yo - (vertStatus * 30) - 60, Xo + X, bmpCursor.Height - Yo - (vertStatus * 30) - 60)
+                        myGraphic.DrawLine(posPen, Xo + xStop, bmpChart.Height - Yo - (vertStatus * 30) - 60, Xo + X, bmpChart.Height - Yo - (vertStatus * 30) - 60)
                     End If
                 Else
                     xStop = X
@@ -316,9 +316,9 @@ Public Class frmChart
                 End If
             Else
                 z = ((AccTab(2 * X - 3) + AccTab(2 * X - 2) + AccTab(2 * X - 1) + AccTab(2 * X) + AccTab(2 * X + 1) + AccTab(2 * X + 2) + AccTab(2 * X + 3)) / 7)
-                myGraphic.DrawLine(accPen, X + Xo, bmpCursor.Height - Yo - 2, X + Xo, bmpCursor.Height - z - Yo - 2)
+                myGraphic.DrawLine(accPen, X + Xo, bmpChart.Height - Yo - 2, X + Xo, bmpChart.Height - z - Yo - 2)
             End If
-            myGraphic.DrawLine(accPen, X + Xo, bmpCursor.Height - Yo - 2, X + Xo, bmpCursor.Height - z - Yo - 2)
+            myGraphic.DrawLine(accPen, X + Xo, bmpChart.Height - Yo - 2, X + Xo, bmpChart.Height - z - Yo - 2)
         Next
         myGraphic.Dispose()
         accPen.Dispose()
@@ -326,11 +326,11 @@ Public Class frmChart
         stopPen.Dispose()
         If pic.Image IsNot Nothing Then pic.Image.Dispose()
         pic.SizeMode = PictureBoxSizeMode.AutoSize
-        pic.Image = bmpCursor
+        pic.Image = bmpChart
     End Sub
     Private Sub paintChart1(ByRef pic As PictureBox)
-        Dim bmpCursor As New Bitmap(pic.Width, pic.Height)
-        Dim myGraphic = Graphics.FromImage(bmpCursor)
+        Dim bmpChart As New Bitmap(pic.Width, pic.Height)
+        Dim myGraphic = Graphics.FromImage(bmpChart)
         Dim accPen As New Pen(colorAcc, 1)
         Dim posPen As New Pen(colorPos, 3)
         Dim stopPen As New Pen(Color.Red, 3)
@@ -345,14 +345,14 @@ Public Class frmChart
             Else
                 z = ((AccTab(X - 2) + AccTab(X - 1) + AccTab(X) + AccTab(X + 1) + AccTab(X + 2)) / 5)
             End If
-            myGraphic.DrawLine(accPen, X + Xo, bmpCursor.Height - Yo - 2, X + Xo, bmpCursor.Height - z - Yo - 2)
+            myGraphic.DrawLine(accPen, X + Xo, bmpChart.Height - Yo - 2, X + Xo, bmpChart.Height - z - Yo - 2)
             ' The bar is drawn at the first moving minute after a still one. It runs from xStop,
             ' the first minute of the still run, and the status is then cleared.
             If vertStatus > 0 And z > 0 And nightMode Then
                 If vertStatus = 5 Then
-                    myGraphic.DrawLine(stopPen, Xo + xStop, bmpCursor.Height - Yo - (vertStatus * 30) - 60, Xo + X, bmpCursor.Height - Yo - (vertStatus * 30) - 60)
+                    myGraphic.DrawLine(stopPen, Xo + xStop, bmpChart.Height - Yo - (vertStatus * 30) - 60, Xo + X, bmpChart.Height - Yo - (vertStatus * 30) - 60)
                 Else
-                    myGraphic.DrawLine(posPen, Xo + xStop, bmpCursor.Height - Yo - (vertStatus * 30) - 60, Xo + X, bmpCursor.Height - Yo - (vertStatus * 30) - 60)
+                    myGraphic.DrawLine(posPen, Xo + xStop, bmpChart.Height - Yo - (vertStatus * 30) - 60, Xo + X, bmpChart.Height - Yo - (vertStatus * 30) - 60)
                 End If
                 vertStatus = 0
             End If
@@ -367,7 +367,7 @@ Public Class frmChart
         stopPen.Dispose()
         If pic.Image IsNot Nothing Then pic.Image.Dispose()
         pic.SizeMode = PictureBoxSizeMode.AutoSize
-        pic.Image = bmpCursor
+        pic.Image = bmpChart
     End Sub
 
     Private Sub paintChart()

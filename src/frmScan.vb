@@ -30,7 +30,7 @@ Public Class frmScan
 
         lsvDevices.ShowItemToolTips = True
 
-        AddHandler modMireza.EvnFirmwarePercent, AddressOf ShowPiercent
+        AddHandler modMireza.EvnFirmwarePercent, AddressOf ShowPercent
 
 
         If IO.File.Exists(myDir + "\logo.png") Then
@@ -147,102 +147,102 @@ Public Class frmScan
     End Sub
 
     Private Function MakeToolTip(ByVal device As modMireza.mireZa) As String
-        Dim mac As String
+        Dim tip As String
         Dim man As UInt16
         Dim dat As UInt16
         Dim num As Int32
 
         ' Addr must hold at least 12 hex characters, e.g. "a1b2c3d4e5f6" becomes
         ' "A1:B2:C3:D4:E5:F6".
-        mac = device.Addr.Substring(0, 2) & ":" & device.Addr.Substring(2, 2) & ":" & device.Addr.Substring(4, 2) & ":" & device.Addr.Substring(6, 2) & ":" & device.Addr.Substring(8, 2) & ":" & device.Addr.Substring(10, 2)
-        mac = mac.ToUpper
+        tip = device.Addr.Substring(0, 2) & ":" & device.Addr.Substring(2, 2) & ":" & device.Addr.Substring(4, 2) & ":" & device.Addr.Substring(6, 2) & ":" & device.Addr.Substring(8, 2) & ":" & device.Addr.Substring(10, 2)
+        tip = tip.ToUpper
 
-        mac = mac & vbNewLine & "-----------------------------"
+        tip = tip & vbNewLine & "-----------------------------"
 
         If (device.Manuf And 4) Then
-            mac = mac & vbNewLine
-            mac = mac & vbNewLine & "BATT: LOW !"
-            mac = mac & vbNewLine
-            mac = mac & vbNewLine & "-----------------------------"
+            tip = tip & vbNewLine
+            tip = tip & vbNewLine & "BATT: LOW !"
+            tip = tip & vbNewLine
+            tip = tip & vbNewLine & "-----------------------------"
         End If
 
-        mac = mac & vbNewLine & "Tx Power: " & device.Power.ToString & " dBm"
-        mac = mac & vbNewLine & "Rx Rssi: " & device.Rssi.ToString & " dBm"
+        tip = tip & vbNewLine & "Tx Power: " & device.Power.ToString & " dBm"
+        tip = tip & vbNewLine & "Rx Rssi: " & device.Rssi.ToString & " dBm"
 
         ' Without data the tooltip shows only the address, battery, power and RSSI.
         If IsNothing(device.Data) Then
-            Return mac
+            Return tip
         End If
 
         ' The high byte selects the sensor type: &H93 has temperature, humidity and XYZ, while
         ' &H92 and &H91 have temperature and XYZ.
         man = CUShort(device.Manuf And &HFF00)
         If man = DEVICE_ALARM_SENSOR_3 Then
-            mac = mac & vbNewLine & "Temp: " & GetTemperature(device.Data, 6, man).ToString("#0.00") & "°C"
-            mac = mac & vbNewLine & "Humidity: " & GetHumidity(device.Data, 8).ToString("#0.00") & "%"
+            tip = tip & vbNewLine & "Temp: " & GetTemperature(device.Data, 6, man).ToString("#0.00") & "°C"
+            tip = tip & vbNewLine & "Humidity: " & GetHumidity(device.Data, 8).ToString("#0.00") & "%"
 
             ' Bytes 4-5 hold the orientation. Bit 15 set means unknown; otherwise X is bits 10-14,
             ' Y bits 5-9 and Z bits 0-4. A field with bit 4 set has 31 subtracted: &H1F gives 0
             ' and &H10 gives -15, so the range is -15 to 15.
             dat = BitConverter.ToUInt16(device.Data, 4)
             If (dat And &H8000) Then
-                mac = mac & vbNewLine & "XYZ: [?,?,?]"
+                tip = tip & vbNewLine & "XYZ: [?,?,?]"
             Else
                 num = (dat >> 10) And &H1F
                 If (num And &H10) > 0 Then num -= 31
-                mac = mac & vbNewLine & "XYZ: [" & num.ToString
+                tip = tip & vbNewLine & "XYZ: [" & num.ToString
 
                 num = (dat >> 5) And &H1F
                 If (num And &H10) > 0 Then num -= 31
-                mac = mac & "," & num.ToString
+                tip = tip & "," & num.ToString
 
                 num = dat And &H1F
                 If (num And &H10) > 0 Then num -= 31
-                mac = mac & "," & num.ToString & "]"
+                tip = tip & "," & num.ToString & "]"
             End If
 
         ElseIf man = DEVICE_ALARM_SENSOR_2 Then
-            mac = mac & vbNewLine & "Temp: " & GetTemperature(device.Data, 6, man).ToString("#0.00") & "°C"
+            tip = tip & vbNewLine & "Temp: " & GetTemperature(device.Data, 6, man).ToString("#0.00") & "°C"
 
             dat = BitConverter.ToUInt16(device.Data, 4)
             If (dat And &H8000) Then
-                mac = mac & vbNewLine & "XYZ: [?,?,?]"
+                tip = tip & vbNewLine & "XYZ: [?,?,?]"
             Else
                 num = (dat >> 10) And &H1F
                 If (num And &H10) > 0 Then num -= 31
-                mac = mac & vbNewLine & "XYZ: [" & num.ToString
+                tip = tip & vbNewLine & "XYZ: [" & num.ToString
 
                 num = (dat >> 5) And &H1F
                 If (num And &H10) > 0 Then num -= 31
-                mac = mac & "," & num.ToString
+                tip = tip & "," & num.ToString
 
                 num = dat And &H1F
                 If (num And &H10) > 0 Then num -= 31
-                mac = mac & "," & num.ToString & "]"
+                tip = tip & "," & num.ToString & "]"
             End If
 
         ElseIf man = DEVICE_ALARM_SENSOR_1 Then
-            mac = mac & vbNewLine & "Temp: " & GetTemperature(device.Data, 6, man).ToString("#0.00") & "°C"
+            tip = tip & vbNewLine & "Temp: " & GetTemperature(device.Data, 6, man).ToString("#0.00") & "°C"
 
             dat = BitConverter.ToUInt16(device.Data, 4)
             If (dat And &H8000) Then
-                mac = mac & vbNewLine & "XYZ: [?,?,?]"
+                tip = tip & vbNewLine & "XYZ: [?,?,?]"
             Else
                 num = (dat >> 10) And &H1F
                 If (num And &H10) > 0 Then num -= 31
-                mac = mac & vbNewLine & "XYZ: [" & num.ToString
+                tip = tip & vbNewLine & "XYZ: [" & num.ToString
 
                 num = (dat >> 5) And &H1F
                 If (num And &H10) > 0 Then num -= 31
-                mac = mac & "," & num.ToString
+                tip = tip & "," & num.ToString
 
                 num = dat And &H1F
                 If (num And &H10) > 0 Then num -= 31
-                mac = mac & "," & num.ToString & "]"
+                tip = tip & "," & num.ToString & "]"
             End If
         End If
 
-        Return mac
+        Return tip
     End Function
 
     Private Sub lsvDevices_AfterLabelEdit(ByVal sender As Object, ByVal e As System.Windows.Forms.LabelEditEventArgs) Handles lsvDevices.AfterLabelEdit
@@ -368,7 +368,7 @@ Public Class frmScan
         End If
     End Sub
 
-    Private Sub ShowPiercent(ByVal percent As Byte)
+    Private Sub ShowPercent(ByVal percent As Byte)
         lblWait.Text = percent & "%"
     End Sub
 

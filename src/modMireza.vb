@@ -1780,7 +1780,7 @@ ErrorConnect:
         Dim Accelerometer As UInt64
         Dim AddressStr As String
 
-        Dim relayTime As Long
+        Dim seconds As Long
         Dim hour As Integer
         Dim relayState As Integer
 
@@ -1821,15 +1821,15 @@ ErrorConnect:
 
                 Case &HA
                     'Odebrany czas
-                    relayTime = Bufor(4)
-                    relayTime = (relayTime << 8)
-                    relayTime = (relayTime Or Bufor(3))
-                    relayTime = (relayTime << 8)
-                    relayTime = (relayTime Or Bufor(2))
-                    relayTime = (relayTime << 8)
-                    relayTime = (relayTime Or Bufor(1))
+                    seconds = Bufor(4)
+                    seconds = (seconds << 8)
+                    seconds = (seconds Or Bufor(3))
+                    seconds = (seconds << 8)
+                    seconds = (seconds Or Bufor(2))
+                    seconds = (seconds << 8)
+                    seconds = (seconds Or Bufor(1))
                     CurrentRecord = New Date(1970, 1, 1)
-                    CurrentRecord = CurrentRecord.AddSeconds(relayTime)
+                    CurrentRecord = CurrentRecord.AddSeconds(seconds)
                     If (Bufor(5) And &H80) = 0 Then
                         SampleTime = CurrentRecord
                     End If
